@@ -96,7 +96,7 @@ Public Class FrmActDataProxy
             Else
                 '未有業務支付，普通動支單
                 Select Case LCase(dt.Rows(0).Item("acmKidNum") & "")
-                    Case LCase("Other"), LCase("TCase")
+                    Case LCase("Other"), LCase("TOther")
                         strAliasName = "{" & strProxyInitAliasName & "其他費用報支作業}"
                     Case Else
                         strAliasName = "{" & strProxyInitAliasName & "簽證登錄作業}"
