@@ -1,0 +1,3 @@
+CREATE TABLE actMain (acmYear INT NOT NULL, acmNo INT NOT NULL, acmWordNum NVARCHAR(50), acmTopWordNum NVARCHAR(50), acmSourWordNum NVARCHAR(50), acmKidNum NVARCHAR(20), PRIMARY KEY (acmYear, acmNo));
+CREATE TABLE actMain1 (acmYear INT NOT NULL, acmNo INT NOT NULL, acmNo1 INT NOT NULL, acmKidNum NVARCHAR(20), PRIMARY KEY (acmYear, acmNo, acmNo1));
+CREATE TABLE sysMenuBase (PK_MnuNo INT NOT NULL PRIMARY KEY, mnuUrl NVARCHAR(200), mnuAlias NVARCHAR(400));
