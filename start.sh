@@ -8,6 +8,6 @@ dotnet build "$here/stubs/SqlServerStub/SqlServerStub.vbproj" -v q -nologo
 trap 'kill $(jobs -p) 2>/dev/null' EXIT
 trap 'exit 0' INT TERM
 dotnet "$here/stubs/SqlServerStub/bin/Debug/net10.0/SqlServerStub.dll" "$here" &
-MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$here/src" /socket=tcp:127.0.0.1:9000 &
+fastcgi-mono-server4 /applications=/:"$here/src" /socket=tcp:127.0.0.1:9000 &
 nginx -p "$here" -c conf/nginx.conf &
 wait

@@ -1,4 +1,5 @@
 Imports System.Configuration
+Imports System.Data.SqlClient
 
 'SQL Server 資料存取
 Public Module MsDbFun

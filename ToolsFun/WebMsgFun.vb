@@ -1,3 +1,5 @@
+Imports System.Web
+
 '網頁訊息
 Public Module WebMsgFun
 
