@@ -105,7 +105,7 @@ Public Class FrmActDataProxy
 
             strPostSql = " Select Top 1 PK_MnuNo, mnuUrl From sysMenuBase Where mnuAlias Like '%" & strAliasName & "%'"
             dt = MsDbFun.GetDbTable(strPostSql, Nothing)
-            If dt.Rows.Count > 0 Then
+            If strAliasName <> "" And dt.Rows.Count > 0 Then
                 strURL = "~/" & dt.Rows(0).Item("mnuUrl") & "?menuid=" & dt.Rows(0).Item("PK_MnuNo") & GeAllParamsTxt()
             End If
 
@@ -194,7 +194,7 @@ Public Class FrmActDataProxy
 
             strPostSql = " Select Top 1 PK_MnuNo, mnuUrl From sysMenuBase Where mnuAlias Like '%" & strAliasName & "%'"
             dt = MsDbFun.GetDbTable(strPostSql, Nothing)
-            If dt.Rows.Count > 0 Then
+            If strAliasName <> "" And dt.Rows.Count > 0 Then
                 strURL = "../" & dt.Rows(0).Item("mnuUrl") & "?menuid=" & dt.Rows(0).Item("PK_MnuNo") & GeAllParamsTxt()
             End If
 

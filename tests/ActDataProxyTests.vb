@@ -60,10 +60,11 @@ Public Class ActDataProxyTests
         Assert.StartsWith(expectedStart, response.Headers.Location.OriginalString)
     End Sub
 
-    'A word number that is not there; a document whose unit (taken from actMain1) has no menu row; no parameters at all
+    'A word number that is not there; a document whose unit (taken from actMain1) has no menu row; a kind that its branch lists no unit for; no parameters at all
     <Theory>
     <InlineData("?acmWordNum=A1159999", "<script>alert(""無法找到該筆資料，已被過濾掉。"");</script>")>
     <InlineData("?acmWordNum=A1150002&acmno1=1", "<script>alert(""找不到單元可顯示該筆資料。"");</script>")>
+    <InlineData("?acmWordNum=A1150007&acppayno1=2", "<script>alert(""找不到單元可顯示該筆資料。"");</script>")>
     <InlineData("", "")>
     Public Sub WithoutAUnitThePageAnswersWithAMessageOrNothing(query As String, expectedBody As String)
         Dim response = GetPage(query)
