@@ -28,7 +28,7 @@ Public Class FrmActDataProxy
         GetActDataStatus()
     End Sub
 
-    Private Function GeAllParamsTxt() As String
+    Private Function GetAllParamsTxt() As String
 
         Dim strParam As String = ""
 
@@ -106,7 +106,7 @@ Public Class FrmActDataProxy
             strPostSql = " Select Top 1 PK_MnuNo, mnuUrl From sysMenuBase Where mnuAlias Like '%" & strAliasName & "%'"
             dt = MsDbFun.GetDbTable(strPostSql, Nothing)
             If strAliasName <> "" And dt.Rows.Count > 0 Then
-                strURL = "~/" & dt.Rows(0).Item("mnuUrl") & "?menuid=" & dt.Rows(0).Item("PK_MnuNo") & GeAllParamsTxt()
+                strURL = "~/" & dt.Rows(0).Item("mnuUrl") & "?menuid=" & dt.Rows(0).Item("PK_MnuNo") & GetAllParamsTxt()
             End If
 
             If strURL <> "" Then
@@ -195,7 +195,7 @@ Public Class FrmActDataProxy
             strPostSql = " Select Top 1 PK_MnuNo, mnuUrl From sysMenuBase Where mnuAlias Like '%" & strAliasName & "%'"
             dt = MsDbFun.GetDbTable(strPostSql, Nothing)
             If strAliasName <> "" And dt.Rows.Count > 0 Then
-                strURL = "../" & dt.Rows(0).Item("mnuUrl") & "?menuid=" & dt.Rows(0).Item("PK_MnuNo") & GeAllParamsTxt()
+                strURL = "../" & dt.Rows(0).Item("mnuUrl") & "?menuid=" & dt.Rows(0).Item("PK_MnuNo") & GetAllParamsTxt()
             End If
 
             If strURL <> "" Then
