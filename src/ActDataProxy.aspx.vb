@@ -30,14 +30,10 @@ Public Class FrmActDataProxy
 
     Private Function GetAllParamsTxt() As String
 
-        Dim strParam As String = ""
-
-        strParam = "&acmYear=" & intDefYear & "&acmWordNum=" & strDefAcmWordNum & "&acmNo=" & intDefAcmNo & _
+        Return "&acmYear=" & intDefYear & "&acmWordNum=" & strDefAcmWordNum & "&acmNo=" & intDefAcmNo & _
                    "&acmNo1=" & intDefAcmNo1 & "&acpPayYear=" & intDefAcpPayYear & _
                    "&acpPayNo=" & intDefAcpPayNo & "&acpPayNo1=" & intDefAcpPayNo1 & _
                    "&acmTopWordNum=" & strDefTopAcmWordNum
-
-        Return strParam
     End Function
 
     Private Sub GetActDataStatus()
